@@ -1,0 +1,94 @@
+Imports Net.Talnotra.Icon.IconFile.NativeMethod
+Imports System.IO
+Imports System.Drawing
+
+''' <summary>
+''' アイコンファイルに含まれるアイコン リソースのエントリ情報を表します。
+''' </summary>
+''' <remarks></remarks>
+Public Class IconEntry
+
+    ''' <summary>
+    ''' このエントリが表すアイコンリソースの画像のサイズを取得または設定します。
+    ''' </summary>
+    ''' <value></value>
+    ''' <returns></returns>
+    ''' <remarks></remarks>
+    Public Property PixelSize As Size
+
+    ''' <summary>
+    ''' アイコンリソースのバイトサイズを取得または設定します。
+    ''' </summary>
+    ''' <value></value>
+    ''' <returns></returns>
+    ''' <remarks></remarks>
+    Public Property ByteSize As Integer
+
+    ''' <summary>
+    ''' アイコンが使用するパレットの色数を取得または設定します。
+    ''' </summary>
+    ''' <value></value>
+    ''' <returns></returns>
+    ''' <remarks></remarks>
+    Public Property ColorCount As Integer
+
+    ''' <summary>
+    ''' 1 ピクセルが使用するメモリのビット数を取得または設定します。
+    ''' </summary>
+    ''' <value></value>
+    ''' <returns></returns>
+    ''' <remarks></remarks>
+    Public Property ColorDepthBitCount As Integer
+
+    ''' <summary>
+    ''' アイコンファイルの先頭から、アイコン リソースまでのオフセットを取得または設定します。
+    ''' </summary>
+    ''' <value></value>
+    ''' <returns></returns>
+    ''' <remarks></remarks>
+    Public Property Offset As Integer
+        Get
+            Return Me.offsetValue
+        End Get
+        Set(ByVal value As Integer)
+            Me.offsetValue = value
+        End Set
+    End Property
+    Private offsetValue As Integer
+
+    ''' <summary>
+    ''' Writes this entry's ICONDIRENTRY at the current stream position. On entry, offset is where
+    ''' this entry's image data starts. On return it has been advanced by ByteSize, so the same
+    ''' variable can be passed for the next entry.
+    ''' </summary>
+    Public Sub Write(ByVal stream As Stream, ByRef offset As Integer)
+        If (stream Is Nothing) Then
+            Throw New ArgumentNullException("stream")
+        End If
+        If (0 > offset) Then
+            Throw New ArgumentOutOfRangeException("offset", "0 以上の値を指定してください。")
+        End If
+        ' Offset is updated to the value being written, so it matches the header in the stream.
+        Me.offsetValue = offset
+
+        With Me
+            Dim dirEntry As New ICONDIRENTRY()
+            ' Sizes outside 0 to 255 are stored as 0, so a 256-pixel image is written with 0 in
+            ' these byte fields.
+            dirEntry.bWidth = IconFile.RoundInRangeOfByte(.PixelSize.Width)
+            dirEntry.bHeight = IconFile.RoundInRangeOfByte(.PixelSize.Height)
+            dirEntry.bColorCount = IconFile.RoundInRangeOfByte(.ColorCount)
+            dirEntry.wBitCount = CShort(.ColorDepthBitCount)
+            dirEntry.dwBytesInRes = .ByteSize
+            dirEntry.bReserved = CByte(0)
+            dirEntry.wPlanes = CShort(1)
+            dirEntry.dwImageOffset = offset
+            ' This must follow the dwImageOffset assignment, because the entry records where its
+            ' data starts and the caller receives where it ends.
+            offset += dirEntry.dwBytesInRes
+            IconFile.WriteStructure(stream, dirEntry)
+        End With
+        stream.Flush()
+    End Sub
+
+End Class
