@@ -330,55 +330,55 @@ Friend NotInheritable Class IconResourceSet
         With Me
 
             If .Bitmap16Pixel IsNot Nothing Then
-                Dim bitmapResource16px = New Net.Talnotra.Icon.BitmapIconResource(Net.Talnotra.Icon.IconSize.Size16x16)
+                Dim bitmapResource16px = New Net.Talnotra.Icon.BitmapIconResource(Net.Talnotra.Icon.IconSize.Square16Pixel)
                 bitmapResource16px.Image = .Bitmap16Pixel
                 iconFile.Resources.Add(bitmapResource16px)
             End If
             If .Bitmap16Pixel256Color IsNot Nothing Then
-                Dim bitmap16x16x256cResource16px = New Net.Talnotra.Icon.BitmapIconResource(Net.Talnotra.Icon.IconSize.Size16x16)
+                Dim bitmap16x16x256cResource16px = New Net.Talnotra.Icon.BitmapIconResource(Net.Talnotra.Icon.IconSize.Square16Pixel)
                 ' Only the 256-color entries set ColorCount. The full-color entries keep
                 ' whatever default BitmapIconResource has.
-                bitmap16x16x256cResource16px.ColorCount = Net.Talnotra.Icon.IconColorCount.Color256
+                bitmap16x16x256cResource16px.ColorCount = Net.Talnotra.Icon.IconColorCount.Palette256Colors
                 bitmap16x16x256cResource16px.Image = .Bitmap16Pixel256Color
                 iconFile.Resources.Add(bitmap16x16x256cResource16px)
             End If
             If .Bitmap24Pixel IsNot Nothing Then
-                Dim bitmapResource24px = New Net.Talnotra.Icon.BitmapIconResource(Net.Talnotra.Icon.IconSize.Size24x24)
+                Dim bitmapResource24px = New Net.Talnotra.Icon.BitmapIconResource(Net.Talnotra.Icon.IconSize.Square24Pixel)
                 bitmapResource24px.Image = .Bitmap24Pixel
                 iconFile.Resources.Add(bitmapResource24px)
             End If
             If .Bitmap24Pixel256Color IsNot Nothing Then
-                Dim bitmap24x24x256cResource24px = New Net.Talnotra.Icon.BitmapIconResource(Net.Talnotra.Icon.IconSize.Size24x24)
-                bitmap24x24x256cResource24px.ColorCount = Net.Talnotra.Icon.IconColorCount.Color256
+                Dim bitmap24x24x256cResource24px = New Net.Talnotra.Icon.BitmapIconResource(Net.Talnotra.Icon.IconSize.Square24Pixel)
+                bitmap24x24x256cResource24px.ColorCount = Net.Talnotra.Icon.IconColorCount.Palette256Colors
                 bitmap24x24x256cResource24px.Image = .Bitmap24Pixel256Color
                 iconFile.Resources.Add(bitmap24x24x256cResource24px)
             End If
             If .Bitmap32Pixel IsNot Nothing Then
-                Dim bitmapResource32px = New Net.Talnotra.Icon.BitmapIconResource(Net.Talnotra.Icon.IconSize.Size32x32)
+                Dim bitmapResource32px = New Net.Talnotra.Icon.BitmapIconResource(Net.Talnotra.Icon.IconSize.Square32Pixel)
                 bitmapResource32px.Image = .Bitmap32Pixel
                 iconFile.Resources.Add(bitmapResource32px)
             End If
             If .Bitmap32Pixel256Color IsNot Nothing Then
-                Dim bitmap32x32x256cResource32px = New Net.Talnotra.Icon.BitmapIconResource(Net.Talnotra.Icon.IconSize.Size32x32)
-                bitmap32x32x256cResource32px.ColorCount = Net.Talnotra.Icon.IconColorCount.Color256
+                Dim bitmap32x32x256cResource32px = New Net.Talnotra.Icon.BitmapIconResource(Net.Talnotra.Icon.IconSize.Square32Pixel)
+                bitmap32x32x256cResource32px.ColorCount = Net.Talnotra.Icon.IconColorCount.Palette256Colors
                 bitmap32x32x256cResource32px.Image = .Bitmap32Pixel256Color
                 iconFile.Resources.Add(bitmap32x32x256cResource32px)
             End If
             If .Bitmap48Pixel IsNot Nothing Then
-                Dim bitmapResource48px = New Net.Talnotra.Icon.BitmapIconResource(Net.Talnotra.Icon.IconSize.Size48x48)
+                Dim bitmapResource48px = New Net.Talnotra.Icon.BitmapIconResource(Net.Talnotra.Icon.IconSize.Square48Pixel)
                 bitmapResource48px.Image = .Bitmap48Pixel
                 iconFile.Resources.Add(bitmapResource48px)
             End If
             If .Bitmap48Pixel256Color IsNot Nothing Then
-                Dim bitmap48x48x256cResource48px = New Net.Talnotra.Icon.BitmapIconResource(Net.Talnotra.Icon.IconSize.Size48x48)
-                bitmap48x48x256cResource48px.ColorCount = Net.Talnotra.Icon.IconColorCount.Color256
+                Dim bitmap48x48x256cResource48px = New Net.Talnotra.Icon.BitmapIconResource(Net.Talnotra.Icon.IconSize.Square48Pixel)
+                bitmap48x48x256cResource48px.ColorCount = Net.Talnotra.Icon.IconColorCount.Palette256Colors
                 bitmap48x48x256cResource48px.Image = .Bitmap48Pixel256Color
                 iconFile.Resources.Add(bitmap48x48x256cResource48px)
             End If
             If .Png256Pixel IsNot Nothing Then
                 ' The 256-pixel image is stored as a PNG resource rather than a bitmap
                 ' resource, unlike the smaller sizes.
-                Dim png256x256res As New Net.Talnotra.Icon.PngIconResource(Net.Talnotra.Icon.IconSize.Size256x256)
+                Dim png256x256res As New Net.Talnotra.Icon.PngIconResource(Net.Talnotra.Icon.IconSize.Square256Pixel)
                 png256x256res.Image = .Png256Pixel
                 iconFile.Resources.Add(png256x256res)
             End If

@@ -52,7 +52,7 @@ Public NotInheritable Class BitmapIconResource
         End If
 
         Dim paletData() As Byte
-        ReDim paletData((CInt(Me.dataWidthByte * bmpInfo1.biHeight / 2)))
+        ReDim paletData(CInt(Me.dataWidthByte * bmpInfo1.biHeight / 2) - 1)
         stream.Read(paletData, 0, paletData.Length)
         Dim alphaData() As Byte
         ReDim alphaData(CInt(Me.maskWidthByte * bmpInfo1.biHeight / 2))
@@ -62,39 +62,15 @@ Public NotInheritable Class BitmapIconResource
         If Me.ColorCount <> IconColorCount.FullColorWithAlphaChannel Then
             Dim x As Integer
             Dim y As Integer = CInt(bmpInfo1.biHeight / 2 - 1)
-            For n = 0 To alphaData.Length
-                If bmpdata(x, y) Is Nothing Then
+            ' The mask is one bit per pixel, high bit first, in rows of maskWidthByte bytes.
+            For n = 0 To alphaData.Length - 1 Step Me.maskWidthByte
+                For x = 0 To bmpInfo1.biWidth - 1
                     bmpdata(x, y) = New ColorWithMask
-                End If
-                If (alphaData(n) And -1) <> 0 Then
-                    bmpdata(x, y).IsTransparent = True
-                End If
-                If (alphaData(n + 1) And -1) <> 0 Then
-                    bmpdata(x + 1, y).IsTransparent = True
-                End If
-                If (alphaData(n + 2) And -1) <> 0 Then
-                    bmpdata(x + 2, y).IsTransparent = True
-                End If
-                If (alphaData(n + 3) And -1) <> 0 Then
-                    bmpdata(x + 3, y).IsTransparent = True
-                End If
-                If (alphaData(n + 4) And -1) <> 0 Then
-                    bmpdata(x + 4, y).IsTransparent = True
-                End If
-                If (alphaData(n + 5) And -1) <> 0 Then
-                    bmpdata(x + 5, y).IsTransparent = True
-                End If
-                If (alphaData(n + 6) And -1) <> 0 Then
-                    bmpdata(x + 6, y).IsTransparent = True
-                End If
-                If (alphaData(n + 7) And -1) <> 0 Then
-                    bmpdata(x + 7, y).IsTransparent = True
-                End If
-                x += 8
-                If bmpInfo1.biWidth <= x Then
-                    y -= 1
-                    x = 0
-                End If
+                    If (alphaData(n + x \ 8) And (&H80 >> (x Mod 8))) <> 0 Then
+                        bmpdata(x, y).IsTransparent = True
+                    End If
+                Next
+                y -= 1
                 If y < 0 Then Exit For
             Next
         End If
@@ -102,39 +78,13 @@ Public NotInheritable Class BitmapIconResource
             Case IconColorCount.Palette2Colors
                 Dim bmpx As Integer
                 Dim bmpy As Integer = CInt(bmpInfo1.biHeight / 2 - 1)
-                For n = 0 To paletData.Length
-                    If bmpdata(bmpx, bmpy) Is Nothing Then
-                        bmpdata(bmpx, bmpy) = New ColorWithMask
-                    End If
-                    If (paletData(n) And -1) <> 0 Then
-                        bmpdata(bmpx, bmpy).Color = 1
-                    End If
-                    If (paletData(n + 1) And -1) <> 0 Then
-                        bmpdata(bmpx + 1, bmpy).Color = 1
-                    End If
-                    If (paletData(n + 2) And -1) <> 0 Then
-                        bmpdata(bmpx + 2, bmpy).Color = 1
-                    End If
-                    If (paletData(n + 3) And -1) <> 0 Then
-                        bmpdata(bmpx + 3, bmpy).Color = 1
-                    End If
-                    If (paletData(n + 4) And -1) <> 0 Then
-                        bmpdata(bmpx + 4, bmpy).Color = 1
-                    End If
-                    If (paletData(n + 5) And -1) <> 0 Then
-                        bmpdata(bmpx + 5, bmpy).Color = 1
-                    End If
-                    If (paletData(n + 6) And -1) <> 0 Then
-                        bmpdata(bmpx + 6, bmpy).Color = 1
-                    End If
-                    If (paletData(n + 7) And -1) <> 0 Then
-                        bmpdata(bmpx + 7, bmpy).Color = 1
-                    End If
-                    bmpx += 8
-                    If bmpInfo1.biWidth <= bmpx Then
-                        bmpy -= 1
-                        bmpx = 0
-                    End If
+                For n = 0 To paletData.Length - 1 Step Me.dataWidthByte
+                    For bmpx = 0 To bmpInfo1.biWidth - 1
+                        If (paletData(n + bmpx \ 8) And (&H80 >> (bmpx Mod 8))) <> 0 Then
+                            bmpdata(bmpx, bmpy).Color = 1
+                        End If
+                    Next
+                    bmpy -= 1
                     If bmpy < 0 Then Exit For
                 Next
             Case IconColorCount.Palette16Colors
@@ -249,8 +199,8 @@ Public NotInheritable Class BitmapIconResource
                 paletArr(1).G = 255
                 paletArr(1).B = 255
                 paletDict = New Dictionary(Of Color, Integer)
-                paletDict.Add(Color.Black, 0)
-                paletDict.Add(Color.White, 1)
+                paletDict.Add(Color.FromArgb(255, 0, 0, 0), 0)
+                paletDict.Add(Color.FromArgb(255, 255, 255, 255), 1)
             Case IconColorCount.Palette16Colors
                 ReDim paletArr(15)
                 paletArr(0).R = 0

@@ -91,4 +91,26 @@ Public Class IconEntry
         stream.Flush()
     End Sub
 
+    ''' <summary>
+    ''' Reads one ICONDIRENTRY at the current stream position and returns the entry it describes.
+    ''' </summary>
+    Public Shared Function FromStream(ByVal stream As Stream) As IconEntry
+        If (stream Is Nothing) Then
+            Throw New ArgumentNullException("stream")
+        End If
+
+        Dim dirEntry As New ICONDIRENTRY()
+        IconFile.ReadStructure(stream, dirEntry)
+        Dim result As New IconEntry()
+        With result
+            ' A width or height byte of 0 stands for 256, the way Write stores a 256-pixel image.
+            .PixelSize = New Size(If(dirEntry.bWidth = 0, 256, CInt(dirEntry.bWidth)), If(dirEntry.bHeight = 0, 256, CInt(dirEntry.bHeight)))
+            .ColorCount = dirEntry.bColorCount
+            .ColorDepthBitCount = dirEntry.wBitCount
+            .ByteSize = dirEntry.dwBytesInRes
+            .Offset = dirEntry.dwImageOffset
+        End With
+        Return result
+    End Function
+
 End Class
