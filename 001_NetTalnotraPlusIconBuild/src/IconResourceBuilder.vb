@@ -266,7 +266,7 @@ Friend NotInheritable Class IconResourceSet
         End Get
         Set(value As Bitmap)
             ' Same trimming path as the bitmap slots, but with 256 as the target size. A
-            ' 256x256 source is cloned as is.
+            ' 256x256 source is copied at its size.
             Me.pngPixel256Value = DirectCast(Me.CloneBitmapWithinSize(value, 256), Bitmap)
         End Set
     End Property
@@ -282,11 +282,18 @@ Friend NotInheritable Class IconResourceSet
         End If
 
         Dim clonedBitmap As Bitmap
-        ' Only an exact size-by-size source is cloned as is. Anything else, including a square
-        ' of another size, goes through trimming. For example, a 32x32 source is cloned for
-        ' both 32-pixel slots and trimmed for the other seven.
+        ' Only an exact size-by-size source is copied at its size. Anything else, including a
+        ' square of another size, goes through trimming. For example, a 32x32 source is copied
+        ' for both 32-pixel slots and trimmed for the other seven.
         If orgBitmap.Width = size AndAlso orgBitmap.Height = size Then
-            clonedBitmap = DirectCast(orgBitmap.Clone, Bitmap)
+            ' BitmapBits locks the copy as 32-bit ARGB, which libgdiplus refuses on an indexed
+            ' bitmap, so any other format is redrawn as 32-bit ARGB. A 32-bit ARGB source is
+            ' cloned, since redrawing it would round the colours of its semi-transparent pixels.
+            If orgBitmap.PixelFormat = PixelFormat.Format32bppArgb Then
+                clonedBitmap = DirectCast(orgBitmap.Clone, Bitmap)
+            Else
+                clonedBitmap = New Bitmap(orgBitmap)
+            End If
         Else
             clonedBitmap = ImageUtil.CreateSquareBitmapByTrimming(size, orgBitmap)
         End If

@@ -466,10 +466,11 @@ Public NotInheritable Class BitmapIconResource
     Public Sub New(size As IconSize)
         Me.ColorCount = IconColorCount.FullColorWithAlphaChannel
         Me.Size = size
-        Me.Image = IconResourceBase.CreateBitmap(size)
-        If Me.Image Is Nothing Then
+        Dim newImage As Bitmap = IconResourceBase.CreateBitmap(size)
+        If newImage Is Nothing Then
             Throw New System.ArgumentOutOfRangeException("size", "このコンストラクタでは、明示的なサイズが定義された IconSize を指定しなければインスタンスを初期化できません。")
         End If
+        Me.Image = newImage
     End Sub
 
     Private Function CreateEntry() As IconEntry

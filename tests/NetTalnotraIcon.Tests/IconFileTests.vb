@@ -139,6 +139,12 @@ Public Class IconFileTests
     End Sub
 
     <Fact>
+    Public Sub NewBitmapResource_ThrowsOutOfRangeForASizeWithoutPixels()
+        Dim ex = Assert.Throws(Of ArgumentOutOfRangeException)(Function() New BitmapIconResource(IconSize.None))
+        Assert.Equal("size", ex.ParamName)
+    End Sub
+
+    <Fact>
     Public Sub SettingSize_ScalesTheImageAndRebuildsTheEntry()
         Dim image = FilledBitmap(16, Color.FromArgb(255, 0, 128, 255))
         Dim resource = NewBitmapResource(IconSize.Square16Pixel, IconColorCount.FullColor, image)

@@ -5,11 +5,20 @@ Imports Xunit
 
 Public Class IconResourceBuilderTests
 
-    Private Shared Function BuildAndRead(ByVal flags As OperationResources) As String()
-        Dim source As New Bitmap(300, 200)
-        Using g = Graphics.FromImage(source)
-            g.FillEllipse(Brushes.OrangeRed, 60, 10, 180, 180)
-        End Using
+    Private Shared ReadOnly NineRecommendedImages As String() = {
+            "16 FullColorWithAlphaChannel BitmapIconResource", "16 Palette256Colors BitmapIconResource",
+            "24 FullColorWithAlphaChannel BitmapIconResource", "24 Palette256Colors BitmapIconResource",
+            "32 FullColorWithAlphaChannel BitmapIconResource", "32 Palette256Colors BitmapIconResource",
+            "48 FullColorWithAlphaChannel BitmapIconResource", "48 Palette256Colors BitmapIconResource",
+            "256 FullColorWithAlphaChannel PngIconResource"}
+
+    Private Shared Function BuildAndRead(ByVal flags As OperationResources, Optional ByVal source As Bitmap = Nothing) As String()
+        If source Is Nothing Then
+            source = New Bitmap(300, 200)
+            Using g = Graphics.FromImage(source)
+                g.FillEllipse(Brushes.OrangeRed, 60, 10, 180, 180)
+            End Using
+        End If
         Dim path = System.IO.Path.GetTempFileName()
         Try
             Using builder As New IconResourceBuilder()
@@ -26,12 +35,16 @@ Public Class IconResourceBuilderTests
 
     <Fact>
     Public Sub SaveToIcon_WritesTheNineRecommendedImages()
-        Assert.Equal({
-            "16 FullColorWithAlphaChannel BitmapIconResource", "16 Palette256Colors BitmapIconResource",
-            "24 FullColorWithAlphaChannel BitmapIconResource", "24 Palette256Colors BitmapIconResource",
-            "32 FullColorWithAlphaChannel BitmapIconResource", "32 Palette256Colors BitmapIconResource",
-            "48 FullColorWithAlphaChannel BitmapIconResource", "48 Palette256Colors BitmapIconResource",
-            "256 FullColorWithAlphaChannel PngIconResource"}, BuildAndRead(OperationResources.All))
+        Assert.Equal(NineRecommendedImages, BuildAndRead(OperationResources.All))
+    End Sub
+
+    <Fact>
+    Public Sub SaveToIcon_WritesTheNineImagesFromAnIndexedSourceOfASlotSize()
+        Dim gif As New MemoryStream()
+        IconFileTests.FilledBitmap(32, Color.Red).Save(gif, Imaging.ImageFormat.Gif)
+        Dim source As New Bitmap(gif)
+        Assert.Equal(Imaging.PixelFormat.Format8bppIndexed, source.PixelFormat)
+        Assert.Equal(NineRecommendedImages, BuildAndRead(OperationResources.All, source))
     End Sub
 
     <Fact>
