@@ -31,9 +31,8 @@ Public Class ImageUtil
         ' Only Width is read, so both bitmaps are treated as squares of that side.
         Dim distBmpSize As Integer = distBitmap.Width
         Dim srcBmpSize As Integer = srcBitmap.Width
-        Using dg As System.Drawing.Graphics = System.Drawing.Graphics.FromImage(distBitmap)
-            '色変換属性オブジェクトの作成
-            Dim ia As New System.Drawing.Imaging.ImageAttributes()
+        '色変換属性オブジェクトの作成
+        Using dg As System.Drawing.Graphics = System.Drawing.Graphics.FromImage(distBitmap), ia As New System.Drawing.Imaging.ImageAttributes()
             ' Without a matrix the image is only rescaled.
             If colormatrix IsNot Nothing Then
                 'ColorMatrixを設定する
@@ -149,6 +148,7 @@ Public Class ImageUtil
             Next
 
         End Using
+        rtn.Dispose()
         Throw New Exception("256色の減色に失敗しました。指定したBitmapの色数が処理能力の限界値を超えています。")
     End Function
 

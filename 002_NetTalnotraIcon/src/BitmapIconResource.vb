@@ -55,7 +55,7 @@ Public NotInheritable Class BitmapIconResource
         ReDim paletData(CInt(Me.dataWidthByte * bmpInfo1.biHeight / 2) - 1)
         stream.Read(paletData, 0, paletData.Length)
         Dim alphaData() As Byte
-        ReDim alphaData(CInt(Me.maskWidthByte * bmpInfo1.biHeight / 2))
+        ReDim alphaData(CInt(Me.maskWidthByte * bmpInfo1.biHeight / 2) - 1)
         stream.Read(alphaData, 0, alphaData.Length)
         'データの解析を行う
         Dim bmpdata(Me.Image.Width - 1, Me.Image.Height - 1) As ColorWithMask
@@ -283,7 +283,12 @@ Public NotInheritable Class BitmapIconResource
                                     newclr = Color.FromArgb(255, clr.R, clr.G, clr.B)
                                 End If
                                 If Not paletDict.ContainsKey(newclr) Then
-                                    paletDict.Add(newclr, paletDict.Count)
+                                    If paletDict.Count < paletArr.Length Then
+                                        paletDict.Add(newclr, paletDict.Count)
+                                    Else
+                                        ' A colour that the full palette lacks takes the index of its nearest palette colour.
+                                        newclr = paletDict.Keys.OrderBy(Function(c) (CInt(c.R) - clr.R) ^ 2 + (CInt(c.G) - clr.G) ^ 2 + (CInt(c.B) - clr.B) ^ 2).First()
+                                    End If
                                 End If
                                 .Color = paletDict(newclr)
 
@@ -439,7 +444,7 @@ Public NotInheritable Class BitmapIconResource
         bmpInfo1.biBitCount = CShort(Me.entryValue.ColorDepthBitCount)
         'biSizeImage は biCompression が BI_RGB の場合は設定しないことが可能だが
         'カラーマスクのある場合は0設定だとエラーだが手動で入れておくと問題なさそうなのでやっておく
-        bmpInfo1.biSizeImage = bmpInfo1.biHeight * (dataWidthByte + maskWidthByte)
+        bmpInfo1.biSizeImage = Me.entryValue.PixelSize.Height * (dataWidthByte + maskWidthByte)
         IconFile.WriteStructure(stream, bmpInfo1)
         'パレットがある場合パレット情報を書く
         If Not paletArr Is Nothing AndAlso 0 < paletArr.Length Then

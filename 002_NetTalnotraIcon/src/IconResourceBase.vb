@@ -17,7 +17,7 @@ Public MustInherit Class IconResourceBase
     ''' </summary>
     Protected Overridable Sub Dispose(ByVal disposing As Boolean)
         If Not Me.disposed Then
-            If disposing Then
+            If disposing AndAlso Me.Image IsNot Nothing Then
                 Me.Image.Dispose()
             End If
         End If

@@ -38,8 +38,9 @@ Public NotInheritable Class PngIconResource
             Loop
             ms.Seek(0, SeekOrigin.Begin)
             ' A decode failure throws, and IconFile.FromStream treats that as an unreadable
-            ' resource.
-            imageValue = CType(Bitmap.FromStream(ms), Bitmap)
+            ' resource. The bitmap reads from its stream for as long as it lives, so it gets a
+            ' copy of its own that is not disposed here.
+            imageValue = CType(Bitmap.FromStream(New MemoryStream(ms.ToArray())), Bitmap)
         End Using
     End Sub
 

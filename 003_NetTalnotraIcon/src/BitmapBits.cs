@@ -178,35 +178,42 @@ namespace Net.Talnotra.Icon
              * This situation requires slightly complex address walking procedure.
              */
             int stride = data.Stride;
-            unsafe
+            try
             {
-                byte* currentBytePointer = (byte*)data.Scan0;
-                int rightMargin = stride - bounds.Width * 4;
-                for (int row = 0; row < bounds.Height; row++)
+                unsafe
                 {
-                    for (int column = 0; column < bounds.Width; column++)
+                    byte* currentBytePointer = (byte*)data.Scan0;
+                    int rightMargin = stride - bounds.Width * 4;
+                    for (int row = 0; row < bounds.Height; row++)
                     {
-                        /* get bytes into color properties from a pixel. */
-                        Color pixelColor = Color.FromArgb(currentBytePointer[3], currentBytePointer[2], 
-                            currentBytePointer[1], currentBytePointer[0]);
+                        for (int column = 0; column < bounds.Width; column++)
+                        {
+                            /* get bytes into color properties from a pixel. */
+                            Color pixelColor = Color.FromArgb(currentBytePointer[3], currentBytePointer[2], 
+                                currentBytePointer[1], currentBytePointer[0]);
 
-                        /* An operation requiring the current pixel and the position. */
-                        Color processedColor = operation(new Point(column, row), pixelColor);
+                            /* An operation requiring the current pixel and the position. */
+                            Color processedColor = operation(new Point(column, row), pixelColor);
 
-                        /* set bytes from color properties in a pixel. */
-                        currentBytePointer[3] = processedColor.A;
-                        currentBytePointer[2] = processedColor.R;
-                        currentBytePointer[1] = processedColor.G;
-                        currentBytePointer[0] = processedColor.B;
+                            /* set bytes from color properties in a pixel. */
+                            currentBytePointer[3] = processedColor.A;
+                            currentBytePointer[2] = processedColor.R;
+                            currentBytePointer[1] = processedColor.G;
+                            currentBytePointer[0] = processedColor.B;
 
-                        /* Go next pixel. */
-                        currentBytePointer += 4;
+                            /* Go next pixel. */
+                            currentBytePointer += 4;
+                        }
+                        /* Next line (row) uses another stride which is computed as right margin. */
+                        currentBytePointer += rightMargin;
                     }
-                    /* Next line (row) uses another stride which is computed as right margin. */
-                    currentBytePointer += rightMargin;
                 }
             }
-            target.UnlockBits(data);
+            finally
+            {
+                /* unlock target.Bits, even when the operation throws. */
+                target.UnlockBits(data);
+            }
             return;
         }
 
@@ -240,35 +247,42 @@ namespace Net.Talnotra.Icon
              */
             int stride = data.Stride;
 
-            unsafe
+            try
             {
-                byte* currentBytePointer = (byte*)data.Scan0;
-                int rightMargin = stride - bounds.Width * 3;
-                for (int row = 0; row < bounds.Height; row++)
+                unsafe
                 {
-                    for (int column = 0; column < bounds.Width; column++)
+                    byte* currentBytePointer = (byte*)data.Scan0;
+                    int rightMargin = stride - bounds.Width * 3;
+                    for (int row = 0; row < bounds.Height; row++)
                     {
-                        /* get bytes into color properties from a pixel. */
-                        Color pixelColor = Color.FromArgb(255, currentBytePointer[2],
-                            currentBytePointer[1], currentBytePointer[0]);
+                        for (int column = 0; column < bounds.Width; column++)
+                        {
+                            /* get bytes into color properties from a pixel. */
+                            Color pixelColor = Color.FromArgb(255, currentBytePointer[2],
+                                currentBytePointer[1], currentBytePointer[0]);
 
-                        /* An operation requiring the current pixel and the position. */
-                        Color processedColor = operation(new Point(column, row), pixelColor);
+                            /* An operation requiring the current pixel and the position. */
+                            Color processedColor = operation(new Point(column, row), pixelColor);
 
-                        /* set bytes from color properties in a pixel. */
-                        currentBytePointer[2] = processedColor.R;
-                        currentBytePointer[1] = processedColor.G;
-                        currentBytePointer[0] = processedColor.B;
+                            /* set bytes from color properties in a pixel. */
+                            currentBytePointer[2] = processedColor.R;
+                            currentBytePointer[1] = processedColor.G;
+                            currentBytePointer[0] = processedColor.B;
 
-                        /* Go next pixel. */
-                        currentBytePointer += 3;
-                    }
-                    /* Next line (row) uses another stride which is computed as right margin. */
-                    currentBytePointer += rightMargin;
+                            /* Go next pixel. */
+                            currentBytePointer += 3;
+                        }
+                        /* Next line (row) uses another stride which is computed as right margin. */
+                        currentBytePointer += rightMargin;
                     
+                    }
                 }
             }
-            target.UnlockBits(data);
+            finally
+            {
+                /* unlock target.Bits, even when the operation throws. */
+                target.UnlockBits(data);
+            }
             return;
         }
     }

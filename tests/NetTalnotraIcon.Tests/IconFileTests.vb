@@ -60,6 +60,11 @@ Public Class IconFileTests
             Next
             ms.Position = entries(5).Offset
             Assert.Equal(&H474E5089, reader.ReadInt32())
+            ' Reading a bitmap image takes its bytes and no more, leaving the stream at the next image.
+            For i = 0 To 4
+                BitmapIconResource.FromStream(ms, entries(i))
+                Assert.Equal(CLng(entries(i + 1).Offset), ms.Position)
+            Next
         End Using
     End Sub
 
@@ -102,6 +107,26 @@ Public Class IconFileTests
                 Next
             Next
         End Using
+    End Sub
+
+    <Fact>
+    Public Sub Save_GivesAColourOutsideAFullPaletteItsNearestPaletteColour()
+        ' 576 colours overfill the 256-colour palette; the near-black last pixel comes back as the first colour.
+        Dim many As New Bitmap(24, 24)
+        For x = 0 To 23
+            For y = 0 To 23
+                many.SetPixel(x, y, Color.FromArgb(255, x * 10, y * 10, 100))
+            Next
+        Next
+        many.SetPixel(23, 23, Color.FromArgb(255, 1, 1, 101))
+        For Each c In {Tuple.Create(IconColorCount.Palette16Colors, FilledBitmap(16, Color.FromArgb(255, 250, 10, 5)), Color.FromArgb(255, 255, 0, 0)),
+                       Tuple.Create(IconColorCount.Palette2Colors, FilledBitmap(16, Color.FromArgb(255, 200, 200, 200)), Color.FromArgb(255, 255, 255, 255)),
+                       Tuple.Create(IconColorCount.Palette256Colors, many, Color.FromArgb(255, 0, 0, 100))}
+            Using ms = SaveToMemory(NewBitmapResource(CType(c.Item2.Width, IconSize), c.Item1, c.Item2))
+                Dim image = Assert.Single(IconFile.FromStream(ms).Resources).Image
+                Assert.Equal(c.Item3.ToArgb(), image.GetPixel(image.Width - 1, image.Height - 1).ToArgb())
+            End Using
+        Next
     End Sub
 
     <Fact>
