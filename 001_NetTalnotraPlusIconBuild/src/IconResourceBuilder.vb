@@ -183,9 +183,7 @@ Friend NotInheritable Class IconResourceSet
         Set(value As Bitmap)
             ' Stores a copy made by CloneBitmapWithinSize, not the given bitmap. The caller
             ' keeps ownership of value and may dispose it afterward.
-            Dim oldBitmap As Bitmap = Me.bitmap16PixelValue
-            Me.bitmap16PixelValue = DirectCast(Me.CloneBitmapWithinSize(value, 16), Bitmap)
-            If oldBitmap IsNot Nothing Then oldBitmap.Dispose()
+            ReplaceBitmap(Me.bitmap16PixelValue, DirectCast(Me.CloneBitmapWithinSize(value, 16), Bitmap))
         End Set
     End Property
 
@@ -196,9 +194,7 @@ Friend NotInheritable Class IconResourceSet
         End Get
         Set(value As Bitmap)
             ' Passing True converts the copy to 256 colors. The slot is still a 16x16 image.
-            Dim oldBitmap As Bitmap = Me.bitmap16Pixel256ColorValue
-            Me.bitmap16Pixel256ColorValue = DirectCast(Me.CloneBitmapWithinSize(value, 16, True), Bitmap)
-            If oldBitmap IsNot Nothing Then oldBitmap.Dispose()
+            ReplaceBitmap(Me.bitmap16Pixel256ColorValue, DirectCast(Me.CloneBitmapWithinSize(value, 16, True), Bitmap))
         End Set
     End Property
 
@@ -208,9 +204,7 @@ Friend NotInheritable Class IconResourceSet
             Return Me.bitmap24PixelValue
         End Get
         Set(value As Bitmap)
-            Dim oldBitmap As Bitmap = Me.bitmap24PixelValue
-            Me.bitmap24PixelValue = DirectCast(Me.CloneBitmapWithinSize(value, 24), Bitmap)
-            If oldBitmap IsNot Nothing Then oldBitmap.Dispose()
+            ReplaceBitmap(Me.bitmap24PixelValue, DirectCast(Me.CloneBitmapWithinSize(value, 24), Bitmap))
         End Set
     End Property
 
@@ -220,9 +214,7 @@ Friend NotInheritable Class IconResourceSet
             Return Me.bitmap24Pixel256ColorValue
         End Get
         Set(value As Bitmap)
-            Dim oldBitmap As Bitmap = Me.bitmap24Pixel256ColorValue
-            Me.bitmap24Pixel256ColorValue = DirectCast(Me.CloneBitmapWithinSize(value, 24, True), Bitmap)
-            If oldBitmap IsNot Nothing Then oldBitmap.Dispose()
+            ReplaceBitmap(Me.bitmap24Pixel256ColorValue, DirectCast(Me.CloneBitmapWithinSize(value, 24, True), Bitmap))
         End Set
     End Property
 
@@ -232,9 +224,7 @@ Friend NotInheritable Class IconResourceSet
             Return Me.bitmap32PixelValue
         End Get
         Set(value As Bitmap)
-            Dim oldBitmap As Bitmap = Me.bitmap32PixelValue
-            Me.bitmap32PixelValue = DirectCast(Me.CloneBitmapWithinSize(value, 32), Bitmap)
-            If oldBitmap IsNot Nothing Then oldBitmap.Dispose()
+            ReplaceBitmap(Me.bitmap32PixelValue, DirectCast(Me.CloneBitmapWithinSize(value, 32), Bitmap))
 
         End Set
     End Property
@@ -245,9 +235,7 @@ Friend NotInheritable Class IconResourceSet
             Return Me.bitmap32Pixel256ColorValue
         End Get
         Set(value As Bitmap)
-            Dim oldBitmap As Bitmap = Me.bitmap32Pixel256ColorValue
-            Me.bitmap32Pixel256ColorValue = DirectCast(Me.CloneBitmapWithinSize(value, 32, True), Bitmap)
-            If oldBitmap IsNot Nothing Then oldBitmap.Dispose()
+            ReplaceBitmap(Me.bitmap32Pixel256ColorValue, DirectCast(Me.CloneBitmapWithinSize(value, 32, True), Bitmap))
         End Set
     End Property
 
@@ -257,9 +245,7 @@ Friend NotInheritable Class IconResourceSet
             Return Me.bitmap48PixelValue
         End Get
         Set(value As Bitmap)
-            Dim oldBitmap As Bitmap = Me.bitmap48PixelValue
-            Me.bitmap48PixelValue = DirectCast(Me.CloneBitmapWithinSize(value, 48), Bitmap)
-            If oldBitmap IsNot Nothing Then oldBitmap.Dispose()
+            ReplaceBitmap(Me.bitmap48PixelValue, DirectCast(Me.CloneBitmapWithinSize(value, 48), Bitmap))
         End Set
     End Property
 
@@ -269,9 +255,7 @@ Friend NotInheritable Class IconResourceSet
             Return Me.bitmap48Pixel256ColorValue
         End Get
         Set(value As Bitmap)
-            Dim oldBitmap As Bitmap = Me.bitmap48Pixel256ColorValue
-            Me.bitmap48Pixel256ColorValue = DirectCast(Me.CloneBitmapWithinSize(value, 48, True), Bitmap)
-            If oldBitmap IsNot Nothing Then oldBitmap.Dispose()
+            ReplaceBitmap(Me.bitmap48Pixel256ColorValue, DirectCast(Me.CloneBitmapWithinSize(value, 48, True), Bitmap))
         End Set
     End Property
 
@@ -283,11 +267,18 @@ Friend NotInheritable Class IconResourceSet
         Set(value As Bitmap)
             ' Same trimming path as the bitmap slots, but with 256 as the target size. A
             ' 256x256 source is copied at its size.
-            Dim oldBitmap As Bitmap = Me.pngPixel256Value
-            Me.pngPixel256Value = DirectCast(Me.CloneBitmapWithinSize(value, 256), Bitmap)
-            If oldBitmap IsNot Nothing Then oldBitmap.Dispose()
+            ReplaceBitmap(Me.pngPixel256Value, DirectCast(Me.CloneBitmapWithinSize(value, 256), Bitmap))
         End Set
     End Property
+
+    ''' <summary>
+    ''' Puts newBitmap in the slot, then disposes the copy that the slot held before.
+    ''' </summary>
+    Private Shared Sub ReplaceBitmap(ByRef slot As Bitmap, ByVal newBitmap As Bitmap)
+        Dim oldBitmap As Bitmap = slot
+        slot = newBitmap
+        If oldBitmap IsNot Nothing Then oldBitmap.Dispose()
+    End Sub
 
     ''' <summary>
     ''' Returns Object, so every setter casts the result back to Bitmap. A Nothing source

@@ -36,7 +36,6 @@ Public NotInheritable Class PngIconResource
                 ms.Write(buff, 0, count)
                 remaining -= count
             Loop
-            ms.Seek(0, SeekOrigin.Begin)
             ' A decode failure throws, and IconFile.FromStream treats that as an unreadable
             ' resource. The bitmap reads from its stream for as long as it lives, so it gets a
             ' copy of its own that is not disposed here.
