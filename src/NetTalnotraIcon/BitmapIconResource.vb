@@ -3,23 +3,23 @@ Imports System.Drawing
 Public NotInheritable Class BitmapIconResource
     Inherits IconResourceBase
     Overrides Sub Read(stream As System.IO.Stream, size As Integer)
-        Dim bmpInfo1 As New IconFile.NativeMethod.BITMAPINFOHEADER
-        IconFile.ReadStructure(stream, bmpInfo1)
+        Dim bitmapInfoHeader As New IconFile.NativeMethod.BITMAPINFOHEADER
+        IconFile.ReadStructure(stream, bitmapInfoHeader)
 
-        Dim pixelHeight As Integer = CInt(bmpInfo1.biHeight / 2)
-        If bmpInfo1.biWidth <= 0 OrElse pixelHeight <= 0 OrElse bmpInfo1.biBitCount <= 0 Then
+        Dim pixelHeight As Integer = CInt(bitmapInfoHeader.biHeight / 2)
+        If bitmapInfoHeader.biWidth <= 0 OrElse pixelHeight <= 0 OrElse bitmapInfoHeader.biBitCount <= 0 Then
             Throw New System.IO.InvalidDataException("アイコンのビットマップヘッダーが不正です。")
         End If
-        Dim requiredBytes As Long = ((CLng(bmpInfo1.biWidth) * bmpInfo1.biBitCount + 31) \ 32) * 4 * pixelHeight _
-                                  + ((CLng(bmpInfo1.biWidth) + 31) \ 32) * 4 * pixelHeight
+        Dim requiredBytes As Long = ((CLng(bitmapInfoHeader.biWidth) * bitmapInfoHeader.biBitCount + 31) \ 32) * 4 * pixelHeight _
+                                  + ((CLng(bitmapInfoHeader.biWidth) + 31) \ 32) * 4 * pixelHeight
         If requiredBytes > Integer.MaxValue OrElse (stream.CanSeek AndAlso stream.Length - stream.Position < requiredBytes) Then
             Throw New System.IO.InvalidDataException("アイコンのビットマップヘッダーが不正です。")
         End If
 
-        Me.imageValue = New Bitmap(bmpInfo1.biWidth, pixelHeight)
-        dataWidthByte = IconResourceBase.CalculateBitmapFormatByteWidth(bmpInfo1.biWidth, bmpInfo1.biBitCount)
-        maskWidthByte = IconResourceBase.CalculateBitmapFormatByteWidth(bmpInfo1.biWidth, 1)
-        Select Case bmpInfo1.biBitCount
+        Me.imageValue = New Bitmap(bitmapInfoHeader.biWidth, pixelHeight)
+        dataWidthByte = IconResourceBase.CalculateBitmapFormatByteWidth(bitmapInfoHeader.biWidth, bitmapInfoHeader.biBitCount)
+        maskWidthByte = IconResourceBase.CalculateBitmapFormatByteWidth(bitmapInfoHeader.biWidth, 1)
+        Select Case bitmapInfoHeader.biBitCount
             Case 32
                 Me.ColorCount = IconColorCount.FullColorWithAlphaChannel
             Case 24
@@ -51,22 +51,22 @@ Public NotInheritable Class BitmapIconResource
             Next
         End If
 
-        Dim paletData() As Byte
-        ReDim paletData(CInt(Me.dataWidthByte * bmpInfo1.biHeight / 2) - 1)
-        stream.Read(paletData, 0, paletData.Length)
-        Dim alphaData() As Byte
-        ReDim alphaData(CInt(Me.maskWidthByte * bmpInfo1.biHeight / 2) - 1)
-        stream.Read(alphaData, 0, alphaData.Length)
+        Dim pixelData() As Byte
+        ReDim pixelData(CInt(Me.dataWidthByte * bitmapInfoHeader.biHeight / 2) - 1)
+        stream.Read(pixelData, 0, pixelData.Length)
+        Dim maskData() As Byte
+        ReDim maskData(CInt(Me.maskWidthByte * bitmapInfoHeader.biHeight / 2) - 1)
+        stream.Read(maskData, 0, maskData.Length)
         'データの解析を行う
         Dim bmpdata(Me.Image.Width - 1, Me.Image.Height - 1) As ColorWithMask
         If Me.ColorCount <> IconColorCount.FullColorWithAlphaChannel Then
             Dim x As Integer
-            Dim y As Integer = CInt(bmpInfo1.biHeight / 2 - 1)
+            Dim y As Integer = CInt(bitmapInfoHeader.biHeight / 2 - 1)
             ' The mask is one bit per pixel, high bit first, in rows of maskWidthByte bytes.
-            For n = 0 To alphaData.Length - 1 Step Me.maskWidthByte
-                For x = 0 To bmpInfo1.biWidth - 1
+            For n = 0 To maskData.Length - 1 Step Me.maskWidthByte
+                For x = 0 To bitmapInfoHeader.biWidth - 1
                     bmpdata(x, y) = New ColorWithMask
-                    If (alphaData(n + x \ 8) And (&H80 >> (x Mod 8))) <> 0 Then
+                    If (maskData(n + x \ 8) And (&H80 >> (x Mod 8))) <> 0 Then
                         bmpdata(x, y).IsTransparent = True
                     End If
                 Next
@@ -77,10 +77,10 @@ Public NotInheritable Class BitmapIconResource
         Select Case Me.ColorCount
             Case IconColorCount.Palette2Colors
                 Dim bmpx As Integer
-                Dim bmpy As Integer = CInt(bmpInfo1.biHeight / 2 - 1)
-                For n = 0 To paletData.Length - 1 Step Me.dataWidthByte
-                    For bmpx = 0 To bmpInfo1.biWidth - 1
-                        If (paletData(n + bmpx \ 8) And (&H80 >> (bmpx Mod 8))) <> 0 Then
+                Dim bmpy As Integer = CInt(bitmapInfoHeader.biHeight / 2 - 1)
+                For n = 0 To pixelData.Length - 1 Step Me.dataWidthByte
+                    For bmpx = 0 To bitmapInfoHeader.biWidth - 1
+                        If (pixelData(n + bmpx \ 8) And (&H80 >> (bmpx Mod 8))) <> 0 Then
                             bmpdata(bmpx, bmpy).Color = 1
                         End If
                     Next
@@ -89,15 +89,15 @@ Public NotInheritable Class BitmapIconResource
                 Next
             Case IconColorCount.Palette16Colors
                 Dim bmpx As Integer
-                Dim bmpy As Integer = CInt(bmpInfo1.biHeight / 2 - 1)
-                For n = 0 To paletData.Length
+                Dim bmpy As Integer = CInt(bitmapInfoHeader.biHeight / 2 - 1)
+                For n = 0 To pixelData.Length
                     If bmpdata(bmpx, bmpy) Is Nothing Then
                         bmpdata(bmpx, bmpy) = New ColorWithMask
                     End If
-                    bmpdata(bmpx, bmpy).Color = CInt((paletData(n) - (paletData(n) Mod 16)) / 16)
-                    bmpdata(bmpx + 1, bmpy).Color = paletData(n) Mod 16
+                    bmpdata(bmpx, bmpy).Color = CInt((pixelData(n) - (pixelData(n) Mod 16)) / 16)
+                    bmpdata(bmpx + 1, bmpy).Color = pixelData(n) Mod 16
                     bmpx += 2
-                    If bmpInfo1.biWidth <= bmpx Then
+                    If bitmapInfoHeader.biWidth <= bmpx Then
                         bmpy -= 1
                         bmpx = 0
                     End If
@@ -105,14 +105,14 @@ Public NotInheritable Class BitmapIconResource
                 Next
             Case IconColorCount.Palette256Colors
                 Dim bmpx As Integer
-                Dim bmpy As Integer = CInt(bmpInfo1.biHeight / 2 - 1)
-                For n = 0 To paletData.Length
+                Dim bmpy As Integer = CInt(bitmapInfoHeader.biHeight / 2 - 1)
+                For n = 0 To pixelData.Length
                     If bmpdata(bmpx, bmpy) Is Nothing Then
                         bmpdata(bmpx, bmpy) = New ColorWithMask
                     End If
-                    bmpdata(bmpx, bmpy).Color = CInt(paletData(n))
+                    bmpdata(bmpx, bmpy).Color = pixelData(n)
                     bmpx += 1
-                    If bmpInfo1.biWidth = bmpx Then
+                    If bitmapInfoHeader.biWidth = bmpx Then
                         bmpy -= 1
                         bmpx = 0
                     End If
@@ -120,24 +120,24 @@ Public NotInheritable Class BitmapIconResource
                 Next
             Case IconColorCount.FullColor
                 Dim bmpx As Integer
-                Dim bmpy As Integer = CInt(bmpInfo1.biHeight / 2 - 1)
+                Dim bmpy As Integer = CInt(bitmapInfoHeader.biHeight / 2 - 1)
 
                 Dim clr As Color
                 Dim alpha As Integer
                 'データブロックから３の倍数の数目のデータを取り出していく
                 'つまり１ループで１ピクセル分のデータを扱う
-                For i = 0 To paletData.Length Step 3
+                For i = 0 To pixelData.Length Step 3
                     alpha = 255
                     If bmpdata(bmpx, bmpy) Is Nothing Then
                         bmpdata(bmpx, bmpy) = New ColorWithMask
                     ElseIf bmpdata(bmpx, bmpy).IsTransparent Then
                         alpha = 0
                     End If
-                    clr = Color.FromArgb(alpha, CInt(paletData(i + 2)), CInt(paletData(i + 1)), CInt(paletData(i)))
+                    clr = Color.FromArgb(alpha, pixelData(i + 2), pixelData(i + 1), pixelData(i))
                     bmpdata(bmpx, bmpy).Color = clr.ToArgb()
 
                     bmpx += 1
-                    If bmpInfo1.biWidth = bmpx Then
+                    If bitmapInfoHeader.biWidth = bmpx Then
                         bmpx = 0
                         bmpy -= 1
                     End If
@@ -145,16 +145,16 @@ Public NotInheritable Class BitmapIconResource
                 Next
             Case IconColorCount.FullColorWithAlphaChannel
                 Dim bmpx As Integer
-                Dim bmpy As Integer = CInt(bmpInfo1.biHeight / 2 - 1)
+                Dim bmpy As Integer = CInt(bitmapInfoHeader.biHeight / 2 - 1)
                 Dim clr As Color
-                For i = 0 To paletData.Length Step 4
-                    clr = Color.FromArgb(CInt(paletData(i + 3)), CInt(paletData(i + 2)), CInt(paletData(i + 1)), CInt(paletData(i)))
+                For i = 0 To pixelData.Length Step 4
+                    clr = Color.FromArgb(pixelData(i + 3), pixelData(i + 2), pixelData(i + 1), pixelData(i))
                     If (bmpdata(bmpx, bmpy) Is Nothing) Then
                         bmpdata(bmpx, bmpy) = New ColorWithMask
                     End If
                     bmpdata(bmpx, bmpy).Color = clr.ToArgb()
                     bmpx += 1
-                    If (bmpInfo1.biWidth = bmpx) Then
+                    If (bitmapInfoHeader.biWidth = bmpx) Then
                         bmpx = 0
                         bmpy -= 1
                     End If
@@ -304,12 +304,12 @@ Public NotInheritable Class BitmapIconResource
         End Using
 
         If Me.ColorCount = IconColorCount.Palette256Colors Then
-            Dim sl As New SortedList(Of Integer, Color)
+            Dim sortedPalette As New SortedList(Of Integer, Color)
             For Each item In paletDict
-                sl.Add(item.Value, item.Key)
+                sortedPalette.Add(item.Value, item.Key)
             Next
             Dim i As Integer = 0
-            For Each item In sl
+            For Each item In sortedPalette
                 paletArr(i).R = item.Value.R
                 paletArr(i).G = item.Value.G
                 paletArr(i).B = item.Value.B
@@ -317,7 +317,7 @@ Public NotInheritable Class BitmapIconResource
                 If paletArr.Length <= i Then Exit For
             Next
         End If
-        Dim paletData(Me.dataWidthByte * Me.entryValue.PixelSize.Height - 1) As Byte
+        Dim pixelData(Me.dataWidthByte * Me.entryValue.PixelSize.Height - 1) As Byte
         Select Case Me.ColorCount
 
             Case IconColorCount.Palette2Colors
@@ -326,7 +326,7 @@ Public NotInheritable Class BitmapIconResource
                 Dim y As Integer
                 For i = Me.entryValue.PixelSize.Height - 1 To 0 Step -1
                     For j = 0 To Me.entryValue.PixelSize.Width - 1 Step 8
-                        paletData(y * dataWidthByte + x) = _
+                        pixelData(y * dataWidthByte + x) = _
                     CByte((checkedData(j, i).Color * &B10000000) _
                     + (checkedData(j + 1, i).Color * &B1000000) _
                     + (checkedData(j + 2, i).Color * &B100000) _
@@ -348,7 +348,7 @@ Public NotInheritable Class BitmapIconResource
                 Dim y As Integer
                 For i = Me.entryValue.PixelSize.Height - 1 To 0 Step -1
                     For j = 0 To Me.entryValue.PixelSize.Width - 1 Step 2
-                        paletData(y * Me.dataWidthByte + x) = _
+                        pixelData(y * Me.dataWidthByte + x) = _
                         CByte(checkedData(j, i).Color * &B10000 _
                         + checkedData(j + 1, i).Color)
                         x += 1
@@ -364,7 +364,7 @@ Public NotInheritable Class BitmapIconResource
                 Dim y As Integer
                 For i = Me.entryValue.PixelSize.Height - 1 To 0 Step -1
                     For j = 0 To Me.entryValue.PixelSize.Width - 1
-                        paletData(y * Me.dataWidthByte + x) = CByte(checkedData(j, i).Color)
+                        pixelData(y * Me.dataWidthByte + x) = CByte(checkedData(j, i).Color)
                         x += 1
                         If Me.entryValue.PixelSize.Width = x Then
                             y += 1
@@ -381,9 +381,9 @@ Public NotInheritable Class BitmapIconResource
                     For j = 0 To Me.entryValue.PixelSize.Width - 1
                         Dim clr As Color = IconFile.Convert24BitColorIntegerToColor(checkedData(j, i).Color)
                         Dim fieldIndex As Integer = y * dataWidthByte + x
-                        paletData(fieldIndex) = clr.B
-                        paletData(fieldIndex + 1) = clr.G
-                        paletData(fieldIndex + 2) = clr.R
+                        pixelData(fieldIndex) = clr.B
+                        pixelData(fieldIndex + 1) = clr.G
+                        pixelData(fieldIndex + 2) = clr.R
                         x += 3
                         If x = Me.entryValue.PixelSize.Width * 3 Then
                             y += 1
@@ -400,10 +400,10 @@ Public NotInheritable Class BitmapIconResource
                     For j = 0 To Me.entryValue.PixelSize.Width - 1
                         Dim clr As Color = Color.FromArgb(checkedData(j, i).Color)
                         Dim fieldIndex As Integer = y * dataWidthByte + x
-                        paletData(fieldIndex) = clr.B
-                        paletData(fieldIndex + 1) = clr.G
-                        paletData(fieldIndex + 2) = clr.R
-                        paletData(fieldIndex + 3) = clr.A
+                        pixelData(fieldIndex) = clr.B
+                        pixelData(fieldIndex + 1) = clr.G
+                        pixelData(fieldIndex + 2) = clr.R
+                        pixelData(fieldIndex + 3) = clr.A
                         x += 4
                         If x = Me.entryValue.PixelSize.Width * 4 Then
                             y += 1
@@ -414,12 +414,12 @@ Public NotInheritable Class BitmapIconResource
         End Select
 
         'ビットマップ全体を走査する
-        Dim alphaData(Me.maskWidthByte * Me.entryValue.PixelSize.Height - 1) As Byte
-        Dim xab As Integer
-        Dim yab As Integer
+        Dim maskData(Me.maskWidthByte * Me.entryValue.PixelSize.Height - 1) As Byte
+        Dim maskX As Integer
+        Dim maskY As Integer
         For i = Me.entryValue.PixelSize.Height - 1 To 0 Step -1
             For j = 0 To Me.entryValue.PixelSize.Width - 1 Step 8
-                alphaData(yab * maskWidthByte + xab) = _
+                maskData(maskY * maskWidthByte + maskX) = _
                 CByte((checkedData(j, i).Mask * &B10000000) _
                 + (checkedData(j + 1, i).Mask * &B1000000) _
                 + (checkedData(j + 2, i).Mask * &B100000) _
@@ -428,32 +428,32 @@ Public NotInheritable Class BitmapIconResource
                 + (checkedData(j + 5, i).Mask * &B100) _
                 + (checkedData(j + 6, i).Mask * &B10) _
                 + (checkedData(j + 7, i).Mask))
-                xab += 1
-                If Me.entryValue.PixelSize.Width \ 8 = xab Then
-                    yab += 1
-                    xab = 0
+                maskX += 1
+                If Me.entryValue.PixelSize.Width \ 8 = maskX Then
+                    maskY += 1
+                    maskX = 0
                 End If
             Next
         Next
 
-        Dim bmpInfo1 As New IconFile.NativeMethod.BITMAPINFOHEADER
-        bmpInfo1.biSize = Len(bmpInfo1)
-        bmpInfo1.biWidth = Me.entryValue.PixelSize.Width
-        bmpInfo1.biHeight = Me.entryValue.PixelSize.Height * 2
-        bmpInfo1.biPlanes = 1 '常に１、１以外では正常に動かない
-        bmpInfo1.biBitCount = CShort(Me.entryValue.ColorDepthBitCount)
+        Dim bitmapInfoHeader As New IconFile.NativeMethod.BITMAPINFOHEADER
+        bitmapInfoHeader.biSize = Len(bitmapInfoHeader)
+        bitmapInfoHeader.biWidth = Me.entryValue.PixelSize.Width
+        bitmapInfoHeader.biHeight = Me.entryValue.PixelSize.Height * 2
+        bitmapInfoHeader.biPlanes = 1 '常に１、１以外では正常に動かない
+        bitmapInfoHeader.biBitCount = CShort(Me.entryValue.ColorDepthBitCount)
         'biSizeImage は biCompression が BI_RGB の場合は設定しないことが可能だが
         'カラーマスクのある場合は0設定だとエラーだが手動で入れておくと問題なさそうなのでやっておく
-        bmpInfo1.biSizeImage = Me.entryValue.PixelSize.Height * (dataWidthByte + maskWidthByte)
-        IconFile.WriteStructure(stream, bmpInfo1)
+        bitmapInfoHeader.biSizeImage = Me.entryValue.PixelSize.Height * (dataWidthByte + maskWidthByte)
+        IconFile.WriteStructure(stream, bitmapInfoHeader)
         'パレットがある場合パレット情報を書く
         If Not paletArr Is Nothing AndAlso 0 < paletArr.Length Then
             For Each s In paletArr
                 IconFile.WriteStructure(stream, s)
             Next
         End If
-        stream.Write(paletData, 0, paletData.Length)
-        stream.Write(alphaData, 0, alphaData.Length)
+        stream.Write(pixelData, 0, pixelData.Length)
+        stream.Write(maskData, 0, maskData.Length)
 
         stream.Flush()
     End Sub
