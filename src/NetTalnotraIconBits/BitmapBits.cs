@@ -34,14 +34,11 @@ namespace Net.Talnotra.Icon
         /// <param name="disposing"> To identify who calls this method. </param>
         protected virtual void Dispose(bool disposing)
         {
-            bool alreadyDisposedOrNotExplicitlyCalled = disposedValue;
-            if (!alreadyDisposedOrNotExplicitlyCalled)
+            if (!disposedValue)
             {
-                bool explicitlyCalled = disposing;
-                if (explicitlyCalled)
+                if (disposing)
                 {
-                    bool canWriteBackTargetBitmap = valueOfData.dataChanged;
-                    if (canWriteBackTargetBitmap)
+                    if (valueOfData.dataChanged)
                     {
                         /* unlock bits and update content if any data is changed. */
                         UnlockBits();
@@ -115,7 +112,6 @@ namespace Net.Talnotra.Icon
                 throw new ArgumentNullException("target");
             this.target = target;
             LockBits();
-            return;
         }
 
         private void LockBits()
@@ -146,7 +142,6 @@ namespace Net.Talnotra.Icon
                     currentBytePointer += rightMargin;
                 }
             }
-            return;
         }
 
         /// <summary>
@@ -214,7 +209,6 @@ namespace Net.Talnotra.Icon
                 /* unlock target.Bits, even when the operation throws. */
                 target.UnlockBits(data);
             }
-            return;
         }
 
         /// <summary>
@@ -283,7 +277,6 @@ namespace Net.Talnotra.Icon
                 /* unlock target.Bits, even when the operation throws. */
                 target.UnlockBits(data);
             }
-            return;
         }
     }
 }

@@ -14,7 +14,6 @@ namespace Net.Talnotra.Icon
         internal BitmapBitsData(int width, int height)
         {
             data = new Color[width, height];
-            return;
         }
 
         /// <summary>
