@@ -80,8 +80,8 @@ Public Class IconEntry
             dirEntry.bColorCount = IconFile.RoundInRangeOfByte(.ColorCount)
             dirEntry.wBitCount = CShort(.ColorDepthBitCount)
             dirEntry.dwBytesInRes = .ByteSize
-            dirEntry.bReserved = CByte(0)
-            dirEntry.wPlanes = CShort(1)
+            dirEntry.bReserved = 0
+            dirEntry.wPlanes = 1
             dirEntry.dwImageOffset = offset
             ' This must follow the dwImageOffset assignment, because the entry records where its
             ' data starts and the caller receives where it ends.

@@ -1,5 +1,3 @@
-Imports System.Runtime.Serialization.Formatters.Binary
-Imports Net.Talnotra.Icon.IconFile.NativeMethod
 Imports System.Drawing
 
 Partial Public Class IconFile
@@ -16,7 +14,7 @@ Partial Public Class IconFile
         ' Every value outside the byte range, including 256, becomes 0 instead of wrapping or
         ' throwing.
         If value < 0 OrElse value > 255 Then
-            Return CByte(0)
+            Return 0
         End If
         Return CByte(value)
     End Function
@@ -59,7 +57,7 @@ Partial Public Class IconFile
     Public Shared Function Convert24BitColorIntegerToColor(ByVal color As Integer) As Color
         ' The low byte is red, the next is green and the third is blue. Alpha is always 255. For
         ' example, &H0000FF gives opaque red.
-        Return Drawing.Color.FromArgb(255, CInt((color And &HFFL)), CInt((color And &HFFFFL) >> 8), CInt((color And &HFFFFFFL) >> 16))
+        Return Drawing.Color.FromArgb(255, color And &HFF, (color >> 8) And &HFF, (color >> 16) And &HFF)
     End Function
 
 #End Region

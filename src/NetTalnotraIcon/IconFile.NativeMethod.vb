@@ -1,5 +1,3 @@
-Imports Net.Talnotra.Icon.IconFile.NativeMethod
-Imports System.Runtime.Serialization.Formatters.Binary
 Imports System.Runtime.InteropServices
 
 Partial Public Class IconFile

@@ -1,8 +1,6 @@
 Imports System.Runtime.InteropServices
 Imports System.IO
-Imports System.Runtime.Serialization.Formatters.Binary
 Imports Net.Talnotra.Icon.IconFile.NativeMethod
-Imports System.Drawing.Imaging
 
 ''' <summary>
 '''  アイコンファイルを表します。
@@ -57,8 +55,8 @@ Partial Public Class IconFile
         ' The file is written in this order: ICONDIR, one ICONDIRENTRY per resource, then the
         ' image data.
         Dim directory As New ICONDIR()
-        directory.idReserved = CShort(0)
-        directory.idType = CShort(1)
+        directory.idReserved = 0
+        directory.idType = 1
         directory.idCount = CShort(Me.Resources.Count)
         WriteStructure(stream, directory)
 
@@ -99,26 +97,24 @@ Partial Public Class IconFile
         Dim result As New IconFile()
         Dim directory As New ICONDIR()
         ReadStructure(stream, directory)
-        Dim iconEntrys As New List(Of IconEntry)()
+        Dim iconEntries As New List(Of IconEntry)()
         ' An idCount of 0 gives an empty IconFile.
         For i As Integer = 0 To directory.idCount - 1
             Dim newEntry As IconEntry = IconEntry.FromStream(stream)
-            iconEntrys.Add(newEntry)
+            iconEntries.Add(newEntry)
         Next
 
-        For Each entry As IconEntry In iconEntrys
+        For Each entry As IconEntry In iconEntries
             Dim iconResource As IIconResource = Nothing
             ' The bitmap format is tried first. Any exception falls through to the PNG attempt.
-            If (iconResource Is Nothing) Then
-                Try
-                    iconResource = BitmapIconResource.FromStream(stream, entry)
-                Catch ex As NotBitmapIconResourceException
-                    'BitmapIconResource として正常に読み込めなかった
-                    iconResource = Nothing
-                Catch
-                    iconResource = Nothing
-                End Try
-            End If
+            Try
+                iconResource = BitmapIconResource.FromStream(stream, entry)
+            Catch ex As NotBitmapIconResourceException
+                'BitmapIconResource として正常に読み込めなかった
+                iconResource = Nothing
+            Catch
+                iconResource = Nothing
+            End Try
             If iconResource Is Nothing Then
                 Try
                     ' Read seeks to entry.Offset itself, so the position left by the failed bitmap

@@ -1,6 +1,4 @@
 Imports System.IO
-Imports System.Runtime.Serialization.Formatters.Binary
-Imports Net.Talnotra.Icon.IconFile.NativeMethod
 Imports System.Drawing
 
 ''' <summary>

@@ -1,6 +1,4 @@
-Imports Net.Talnotra.Icon.IconFile.NativeMethod
 Imports System.IO
-Imports System.Runtime.Serialization.Formatters.Binary
 Imports System.Drawing
 
 ''' <summary>
@@ -144,9 +142,7 @@ Public NotInheritable Class PngIconResource
 
             ' ByteSize is the length of a PNG encoding made the same way as in Write, so the
             ' offsets computed by Save line up with the written data.
-            Dim ms As New MemoryStream()
-
-            Using ms
+            Using ms As New MemoryStream()
                 'MemoryStream に png 形式で書き込む
                 Me.Image.Save(ms, Imaging.ImageFormat.Png)
                 .ByteSize = CInt(ms.Length)
