@@ -80,13 +80,9 @@ Public Class IconResourceBuilder
         ' False.
         If Not Me.disposedValue Then
             If disposing Then
-                Dim srcSet = Me.targetResourceSet
-                Try
-                Finally
-                    If srcSet IsNot Nothing Then
-                        srcSet.Dispose()
-                    End If
-                End Try
+                If Me.targetResourceSet IsNot Nothing Then
+                    Me.targetResourceSet.Dispose()
+                End If
             End If
 
         End If
@@ -183,7 +179,7 @@ Friend NotInheritable Class IconResourceSet
         Set(value As Bitmap)
             ' Stores a copy made by CloneBitmapWithinSize, not the given bitmap. The caller
             ' keeps ownership of value and may dispose it afterward.
-            ReplaceBitmap(Me.bitmap16PixelValue, DirectCast(Me.CloneBitmapWithinSize(value, 16), Bitmap))
+            ReplaceBitmap(Me.bitmap16PixelValue, Me.CloneBitmapWithinSize(value, Net.Talnotra.Icon.IconSize.Square16Pixel))
         End Set
     End Property
 
@@ -194,7 +190,7 @@ Friend NotInheritable Class IconResourceSet
         End Get
         Set(value As Bitmap)
             ' Passing True converts the copy to 256 colors. The slot is still a 16x16 image.
-            ReplaceBitmap(Me.bitmap16Pixel256ColorValue, DirectCast(Me.CloneBitmapWithinSize(value, 16, True), Bitmap))
+            ReplaceBitmap(Me.bitmap16Pixel256ColorValue, Me.CloneBitmapWithinSize(value, Net.Talnotra.Icon.IconSize.Square16Pixel, True))
         End Set
     End Property
 
@@ -204,7 +200,7 @@ Friend NotInheritable Class IconResourceSet
             Return Me.bitmap24PixelValue
         End Get
         Set(value As Bitmap)
-            ReplaceBitmap(Me.bitmap24PixelValue, DirectCast(Me.CloneBitmapWithinSize(value, 24), Bitmap))
+            ReplaceBitmap(Me.bitmap24PixelValue, Me.CloneBitmapWithinSize(value, Net.Talnotra.Icon.IconSize.Square24Pixel))
         End Set
     End Property
 
@@ -214,7 +210,7 @@ Friend NotInheritable Class IconResourceSet
             Return Me.bitmap24Pixel256ColorValue
         End Get
         Set(value As Bitmap)
-            ReplaceBitmap(Me.bitmap24Pixel256ColorValue, DirectCast(Me.CloneBitmapWithinSize(value, 24, True), Bitmap))
+            ReplaceBitmap(Me.bitmap24Pixel256ColorValue, Me.CloneBitmapWithinSize(value, Net.Talnotra.Icon.IconSize.Square24Pixel, True))
         End Set
     End Property
 
@@ -224,7 +220,7 @@ Friend NotInheritable Class IconResourceSet
             Return Me.bitmap32PixelValue
         End Get
         Set(value As Bitmap)
-            ReplaceBitmap(Me.bitmap32PixelValue, DirectCast(Me.CloneBitmapWithinSize(value, 32), Bitmap))
+            ReplaceBitmap(Me.bitmap32PixelValue, Me.CloneBitmapWithinSize(value, Net.Talnotra.Icon.IconSize.Square32Pixel))
 
         End Set
     End Property
@@ -235,7 +231,7 @@ Friend NotInheritable Class IconResourceSet
             Return Me.bitmap32Pixel256ColorValue
         End Get
         Set(value As Bitmap)
-            ReplaceBitmap(Me.bitmap32Pixel256ColorValue, DirectCast(Me.CloneBitmapWithinSize(value, 32, True), Bitmap))
+            ReplaceBitmap(Me.bitmap32Pixel256ColorValue, Me.CloneBitmapWithinSize(value, Net.Talnotra.Icon.IconSize.Square32Pixel, True))
         End Set
     End Property
 
@@ -245,7 +241,7 @@ Friend NotInheritable Class IconResourceSet
             Return Me.bitmap48PixelValue
         End Get
         Set(value As Bitmap)
-            ReplaceBitmap(Me.bitmap48PixelValue, DirectCast(Me.CloneBitmapWithinSize(value, 48), Bitmap))
+            ReplaceBitmap(Me.bitmap48PixelValue, Me.CloneBitmapWithinSize(value, Net.Talnotra.Icon.IconSize.Square48Pixel))
         End Set
     End Property
 
@@ -255,7 +251,7 @@ Friend NotInheritable Class IconResourceSet
             Return Me.bitmap48Pixel256ColorValue
         End Get
         Set(value As Bitmap)
-            ReplaceBitmap(Me.bitmap48Pixel256ColorValue, DirectCast(Me.CloneBitmapWithinSize(value, 48, True), Bitmap))
+            ReplaceBitmap(Me.bitmap48Pixel256ColorValue, Me.CloneBitmapWithinSize(value, Net.Talnotra.Icon.IconSize.Square48Pixel, True))
         End Set
     End Property
 
@@ -267,7 +263,7 @@ Friend NotInheritable Class IconResourceSet
         Set(value As Bitmap)
             ' Same trimming path as the bitmap slots, but with 256 as the target size. A
             ' 256x256 source is copied at its size.
-            ReplaceBitmap(Me.pngPixel256Value, DirectCast(Me.CloneBitmapWithinSize(value, 256), Bitmap))
+            ReplaceBitmap(Me.pngPixel256Value, Me.CloneBitmapWithinSize(value, Net.Talnotra.Icon.IconSize.Square256Pixel))
         End Set
     End Property
 
@@ -281,10 +277,10 @@ Friend NotInheritable Class IconResourceSet
     End Sub
 
     ''' <summary>
-    ''' Returns Object, so every setter casts the result back to Bitmap. A Nothing source
-    ''' returns Nothing, which empties that slot so SaveToIcon leaves that size out of the file.
+    ''' A Nothing source returns Nothing, which empties that slot so SaveToIcon leaves that
+    ''' size out of the file.
     ''' </summary>
-    Private Function CloneBitmapWithinSize(ByVal orgBitmap As Bitmap, ByVal size As Integer, Optional ByVal is256Color As Boolean = False) As Object
+    Private Function CloneBitmapWithinSize(ByVal orgBitmap As Bitmap, ByVal size As Integer, Optional ByVal is256Color As Boolean = False) As Bitmap
 
         If orgBitmap Is Nothing Then
             Return Nothing
