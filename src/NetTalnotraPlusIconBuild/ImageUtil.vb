@@ -19,9 +19,9 @@ Public Class ImageUtil
         Return New System.Drawing.Imaging.ColorMatrix(colormatrixelements)
     End Function
 
-    Public Shared Sub DrawForPixel(distBitmap As System.Drawing.Bitmap, srcBitmap As System.Drawing.Bitmap, Optional colormatrix As System.Drawing.Imaging.ColorMatrix = Nothing)
+    Public Shared Sub DrawForPixel(dstBitmap As System.Drawing.Bitmap, srcBitmap As System.Drawing.Bitmap, Optional colormatrix As System.Drawing.Imaging.ColorMatrix = Nothing)
         ' A null bitmap on either side makes this a silent no-op.
-        If distBitmap Is Nothing Then
+        If dstBitmap Is Nothing Then
             Return
         End If
         If srcBitmap Is Nothing Then
@@ -29,10 +29,10 @@ Public Class ImageUtil
         End If
 
         ' Only Width is read, so both bitmaps are treated as squares of that side.
-        Dim distBmpSize As Integer = distBitmap.Width
+        Dim dstBmpSize As Integer = dstBitmap.Width
         Dim srcBmpSize As Integer = srcBitmap.Width
         '色変換属性オブジェクトの作成
-        Using dg As System.Drawing.Graphics = System.Drawing.Graphics.FromImage(distBitmap), ia As New System.Drawing.Imaging.ImageAttributes()
+        Using dg As System.Drawing.Graphics = System.Drawing.Graphics.FromImage(dstBitmap), ia As New System.Drawing.Imaging.ImageAttributes()
             ' Without a matrix the image is only rescaled.
             If colormatrix IsNot Nothing Then
                 'ColorMatrixを設定する
@@ -43,7 +43,7 @@ Public Class ImageUtil
             dg.PixelOffsetMode = System.Drawing.Drawing2D.PixelOffsetMode.HighQuality
 
             dg.DrawImage(srcBitmap,
-                         New System.Drawing.Rectangle(0, 0, distBmpSize, distBmpSize),
+                         New System.Drawing.Rectangle(0, 0, dstBmpSize, dstBmpSize),
                          0, 0, srcBmpSize, srcBmpSize,
                          System.Drawing.GraphicsUnit.Pixel, ia)
         End Using
@@ -93,10 +93,10 @@ Public Class ImageUtil
         ' DeleteObject must follow every call.
         Dim hbmp As IntPtr = bmp.GetHbitmap()
         ' hbmpから直接作成
-        Dim in256ColorImg As System.Windows.Media.Imaging.BitmapSource = System.Windows.Interop.Imaging.CreateBitmapSourceFromHBitmap(hbmp, IntPtr.Zero, System.Windows.Int32Rect.Empty, System.Windows.Media.Imaging.BitmapSizeOptions.FromEmptyOptions())
+        Dim sourceImg As System.Windows.Media.Imaging.BitmapSource = System.Windows.Interop.Imaging.CreateBitmapSourceFromHBitmap(hbmp, IntPtr.Zero, System.Windows.Int32Rect.Empty, System.Windows.Media.Imaging.BitmapSizeOptions.FromEmptyOptions())
         DeleteObject(hbmp)
 
-        Return in256ColorImg
+        Return sourceImg
     End Function
 
     ''' <summary>
@@ -115,11 +115,11 @@ Public Class ImageUtil
         ' fewer than 240 distinct opaque colours. If pass 40 still gives too many, it throws.
         Using rtnBits As New Talnotra.Icon.BitmapBits(rtn), orgBmpBits As New Talnotra.Icon.BitmapBits(orgBmp)
             '指定した色数に相当するRGBの各ビットをカットする
-            Dim dic As New HashSet(Of System.Drawing.Color)
+            Dim colorSet As New HashSet(Of System.Drawing.Color)
             ' GifBitmapEncoderのIndexed8に変換するアルゴリズム
             For i As Integer = 1 To 40
                 ' GifBitmapEncoderのIndexed8はΣ/3/10が240種類でMaxみたいだし40回まで
-                dic.Clear()
+                colorSet.Clear()
                 For x As Integer = 0 To orgBmp.Width - 1
                     For y As Integer = 0 To orgBmp.Height - 1
                         ' 指定した色数に相当するRGBの各ビットをカットする
@@ -136,11 +136,11 @@ Public Class ImageUtil
                         ' and at i=1 colours are unchanged.
                         Dim transColor As System.Drawing.Color = System.Drawing.Color.FromArgb(255, i * (originCol.R \ i), i * (originCol.G \ i), i * (originCol.B \ i))
                         rtnBits.Data(x, y) = transColor
-                        dic.Add(transColor)
+                        colorSet.Add(transColor)
                     Next
                 Next
                 ' The set is cleared each pass, so the count covers only the current step size.
-                If dic.Count < 240 Then
+                If colorSet.Count < 240 Then
                     ' Leaving the Using block disposes both BitmapBits before rtn reaches the
                     ' caller.
                     Return rtn
@@ -164,17 +164,17 @@ Public Class ImageUtil
         End If
 
         Dim indexImg As System.Windows.Media.Imaging.FormatConvertedBitmap
-        Dim in256ColorImg As System.Windows.Media.Imaging.BitmapSource
+        Dim sourceImg As System.Windows.Media.Imaging.BitmapSource
         ' まずBitmapをWPFで扱えるBitmapSourceに変換する
-        in256ColorImg = ToBitmapSourceFromBitmap(orgBmp)
+        sourceImg = ToBitmapSourceFromBitmap(orgBmp)
 
         ' 256色化する
         indexImg = New System.Windows.Media.Imaging.FormatConvertedBitmap()
         With indexImg
             .BeginInit()
-            .Source = in256ColorImg
+            .Source = sourceImg
             ' The palette holds at most 256 colours taken from the source, matching Indexed8.
-            .DestinationPalette = New System.Windows.Media.Imaging.BitmapPalette(in256ColorImg, 256)
+            .DestinationPalette = New System.Windows.Media.Imaging.BitmapPalette(sourceImg, 256)
             .DestinationFormat = System.Windows.Media.PixelFormats.Indexed8
             .EndInit()
         End With
